@@ -1165,17 +1165,17 @@ Public Class clsIL2R
         sb.Replace("ୀ", "¿I") ' Oriya II 
         sb.Replace("ୁ", "¿u") ' Oriya Vowel U 
         sb.Replace("ୂ", "¿U") ' Oriya UU 
-        sb.Replace("ୃ", "x") ' Vocalic R 
-        sb.Replace("ୄ", "X") ' Vocalic RR 
-        sb.Replace("ୢ", "q") ' Vocalic L 
-        sb.Replace("ୣ", "Q") ' Vocalic LL 
+        sb.Replace("ୃ", "¿x") ' Vocalic R 
+        sb.Replace("ୄ", "¿X") ' Vocalic RR 
+        sb.Replace("ୢ", "¿q") ' Vocalic L 
+        sb.Replace("ୣ", "¿Q") ' Vocalic LL 
         sb.Replace("େ", "¿e") ' Oriya Vowel EE 
         sb.Replace("ୈ", "¿ai") ' Oriya AI 
         sb.Replace("ୋ", "¿o") ' Oriya Vowel OO 
         sb.Replace("ୌ", "¿au") ' Oriya Vowel AU 
         sb.Replace("ଁ", "¿m'") ' Oriya Chandrabindu 
-        sb.Replace("ଂ", "¿M") ' Oriya Sign Anusvara 
-        sb.Replace("ଃ", "¿H") ' Oriya Sign Visarga 
+        sb.Replace("ଂ", "M") ' Oriya Sign Anusvara 
+        sb.Replace("ଃ", "H") ' Oriya Sign Visarga 
         sb.Replace("ଅ", "a") ' Oriya A 
         sb.Replace("ଆ", "A") ' Oriya AA 
         sb.Replace("ଇ", "i") ' Oriya I 

@@ -92,7 +92,7 @@ Partial Module clsR2IL
             For length = Math.Min(4, strSource.Length - position) To 1 Step -1
                 Dim key As String = strSource.Substring(position, length)
                 If Not key.All(Function(c) strRomanset.Contains(c)) Then Continue For
-                For kind = If(afterConsonant, 1, 0) To 2
+                For Each kind In If(afterConsonant, {1, 0, 2}, {0, 2})
                     If table(kind).TryGetValue(key, letter) Then Exit For
                 Next
                 If letter IsNot Nothing Then Exit For
