@@ -305,7 +305,6 @@ Partial Public Class clsIL2IL
             End If
 
             pb.PerformStep()                'Performing Step by Step progress bar
-            Application.DoEvents()
         Next
 
 

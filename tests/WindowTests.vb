@@ -30,6 +30,15 @@ Public Class WindowTests
     End Sub
 
     <Test>
+    Public Sub KeyTypedDuringAConversionIsShown()
+        form.cboTargetScript.Text = "Devanagari"
+        form.BeginInvoke(New Action(Sub() form.txtSource.AppendText("ಲಿ")))
+        form.txtSource.Text = "ಮಿ"
+        Application.DoEvents()
+        Assert.That(form.txtTarget.Text, [Is].EqualTo("मिलि"))
+    End Sub
+
+    <Test>
     Public Sub RomanTypedShowsInDevanagari()
         form.chkEnableR2IL.Checked = True
         Assert.That(Convert("Devanagari", "namastE bhArata"), [Is].EqualTo("नमस्ते भारत"))
