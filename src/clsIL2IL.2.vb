@@ -18,6 +18,12 @@ Partial Public Class clsIL2IL
         ' Tippi is turned into the bindi sign before the doubling rules run.
         strOut = strOut.Replace("ੰ", "ਁ")
         ' Each rule replaces the addak and the consonant after it, for example ੱਕ becomes ਕ੍ਕ.
+        ' Consonants written with the nukta come first, so their base letter does not match alone.
+        strOut = strOut.Replace("ੱਖ਼", "ਖ਼੍ਖ਼")
+        strOut = strOut.Replace("ੱਗ਼", "ਗ਼੍ਗ਼")
+        strOut = strOut.Replace("ੱਜ਼", "ਜ਼੍ਜ਼")
+        strOut = strOut.Replace("ੱੜ", "ੜ੍ੜ")
+        strOut = strOut.Replace("ੱਫ਼", "ਫ਼੍ਫ਼")
         strOut = strOut.Replace("ੱਕ", "ਕ੍ਕ")
         strOut = strOut.Replace("ੱਖ", "ਖ੍ਖ")
         strOut = strOut.Replace("ੱਗ", "ਗ੍ਗ")
@@ -45,18 +51,13 @@ Partial Public Class clsIL2IL
         strOut = strOut.Replace("ੱਮ", "ਮ੍ਮ")
         strOut = strOut.Replace("ੱਯ", "ਯ੍ਯ")
         strOut = strOut.Replace("ੱਰ", "ਰ੍ਰ")
-        strOut = strOut.Replace("ੱਲ", "ਲ੍ਲ")
         strOut = strOut.Replace("ੱਲ਼", "ਲ਼੍ਲ਼")
+        strOut = strOut.Replace("ੱਲ", "ਲ੍ਲ")
         strOut = strOut.Replace("ੱਵ", "ਵ੍ਵ")
         strOut = strOut.Replace("ੱਸ਼", "ਸ਼੍ਸ਼")
         strOut = strOut.Replace("ੱਸ", "ਸ੍ਸ")
         strOut = strOut.Replace("ੱਹ", "ਹ੍ਹ")
 
-        strOut = strOut.Replace("ੱਖ਼", "ਖ਼੍ਖ਼")
-        strOut = strOut.Replace("ੱਗ਼", "ਗ਼੍ਗ਼")
-        strOut = strOut.Replace("ੱਜ਼", "ਜ਼੍ਜ਼")
-        strOut = strOut.Replace("ੱੜ", "ੜ੍ੜ")
-        strOut = strOut.Replace("ੱਫ਼", "ਫ਼੍ਫ਼")
 
 
         Return strOut.ToString
@@ -78,8 +79,8 @@ Partial Public Class clsIL2IL
 
         strOut = strOut.Replace("ൎ", "ര്")
         strOut = strOut.Replace("഻", "്")
-        strOut = strOut.Replace("഼", "്")
         strOut = strOut.Replace("഼ഺ", "ട")
+        strOut = strOut.Replace("഼", "്")
         strOut = strOut.Replace("ഩ", "ന")
         strOut = strOut.Replace("ഀ", "ം")
         strOut = strOut.Replace("ഄ", "ം")
@@ -122,7 +123,7 @@ Partial Public Class clsIL2IL
         strOut = strOut.Replace("ந்ச", "ந்ஜ")
         strOut = strOut.Replace("ன்ச", "ன்ஜ")
 
-        strOut = strOut.Replace("ம்க", "மஹ")
+        strOut = strOut.Replace("ம்க", "ம்" & ChrW(&HB97))
 
         ' Every ட is first moved to U+0BA1. The next two lines restore it at the start of a word
         ' and in ட்ட.

@@ -599,7 +599,7 @@ Partial Public Class clsIL2IL
         strTarget = strTarget.Replace("ஂஜ", "ஞ்ஜ")
         strTarget = strTarget.Replace("ஂட", "ண்ட")
         strTarget = strTarget.Replace("ஂத", "ந்த")
-        strTarget = strTarget.Replace("ஂன", "ம்ன")
+        strTarget = strTarget.Replace("ஂப", "ம்ப")
         ' These code units are mapped after the anusvara rules, so they are not rewritten in an
         ' anusvara cluster.
         strTarget = strTarget.Replace(ChrW(&HBD8), "க")

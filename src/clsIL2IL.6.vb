@@ -75,7 +75,7 @@ Partial Public Class clsIL2IL
         strTarget = strTarget.Replace(ChrW(&HC0D), "ఎ")
         strTarget = strTarget.Replace(ChrW(&HC11), "ఒ")
         strTarget = strTarget.Replace(ChrW(&HC29), "న")
-        strTarget = strTarget.Replace("ఴ", "ೞ")
+        strTarget = strTarget.Replace("ఴ", "ళ")
         strTarget = strTarget.Replace("ౘ", "క")
         strTarget = strTarget.Replace("ౙ", "ఖ")
         strTarget = strTarget.Replace("ౚ", "గ")
@@ -357,6 +357,8 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ೊ", "𐨆")
         sb = sb.Replace("ಂ", "𐨎")
         sb = sb.Replace("ಃ", "𐨏")
+        sb = sb.Replace("ಕ್ಕ", "𐨲")
+        sb = sb.Replace("ಠ್ಠ", "𐨳")
         sb = sb.Replace("ಕ", "𐨐")
         sb = sb.Replace("ಖ", "𐨑")
         sb = sb.Replace("ಗ", "𐨒")
@@ -389,8 +391,6 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಸ", "𐨯")
         sb = sb.Replace("ೞ", "𐨰")
         sb = sb.Replace("ಹ", "𐨱")
-        sb = sb.Replace("ಕ್ಕ", "𐨲")
-        sb = sb.Replace("ಠ್ಠ", "𐨳")
         ' Virama maps to the Kharoshthi virama instead of being removed, so clusters stay marked.
         sb = sb.Replace("್", "𐨿")
         Return sb.ToString

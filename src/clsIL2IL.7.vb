@@ -7,7 +7,7 @@ Partial Public Class clsIL2IL
     ''' place and returns the same instance, so the caller's builder also holds the converted text,
     ''' and assigning the result back to sb changes nothing. Passing Nothing throws
     ''' NullReferenceException on the first Replace. An empty builder gives "". Characters with no
-    ''' line here, such as Latin letters, spaces, punctuation, ಐ, ಔ, ೊ, ೋ and ೌ, stay as they are.
+    ''' line here, such as Latin letters, spaces, punctuation, ಐ, ಔ and ೌ, stay as they are.
     ''' </summary>
     Private Function TargetTuluHandler(sb As System.Text.StringBuilder) As Object
         ' Each line is a separate full pass over the text, so the line order is also the rule
@@ -16,6 +16,17 @@ Partial Public Class clsIL2IL
         ' earlier line produced. Char.ConvertFromUtf32 returns a two-char surrogate pair for such
         ' values: "ಕ" is 1 char in and 2 chars out, so lengths or indices taken before the call
         ' are wrong afterwards.
+        ' The sequences come first, longest first: once a letter or sign in them is swapped on
+        ' its own, they can no longer be found.
+        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವಾ", Char.ConvertFromUtf32(&H11B84))
+        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವು", Char.ConvertFromUtf32(&H11B90))
+        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ಯು", Char.ConvertFromUtf32(&H11B91))
+        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ಯಿ", Char.ConvertFromUtf32(&H11B97))
+        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವ", Char.ConvertFromUtf32(&H11B83))
+        sb = sb.Replace("ೆ" & ChrW(&H200C) & "ಯಿ", Char.ConvertFromUtf32(&H11B96))
+        sb = sb.Replace("ೆ" & ChrW(&H200C), Char.ConvertFromUtf32(&H11B8F))
+        sb = sb.Replace("ರ್" & ChrW(&H200C), Char.ConvertFromUtf32(&H11B9C))
+        sb = sb.Replace("ರ್", Char.ConvertFromUtf32(&H11B9B))
         sb = sb.Replace("ಂ", Char.ConvertFromUtf32(&H11B50))
         sb = sb.Replace("ಃ", Char.ConvertFromUtf32(&H11B51))
         sb = sb.Replace("ಅ", Char.ConvertFromUtf32(&H11B52))
@@ -67,10 +78,6 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಹ", Char.ConvertFromUtf32(&H11B80))
         sb = sb.Replace("ಳ", Char.ConvertFromUtf32(&H11B81))
         sb = sb.Replace("ೞ", Char.ConvertFromUtf32(&H11B82))
-        ' This line must stay above the bare ಾ line below. Once ಾ is swapped on its own, this
-        ' sequence with the zero-width non-joiner (U+200C) can no longer be found.
-        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವ", Char.ConvertFromUtf32(&H11B83))
-        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವಾ", Char.ConvertFromUtf32(&H11B84))
         sb = sb.Replace("ಾ", Char.ConvertFromUtf32(&H11B85))
         sb = sb.Replace("ಿ", Char.ConvertFromUtf32(&H11B86))
         ' Matching is ordinal on UTF-16 units. This key is the single code point ೀ. The same vowel
@@ -84,20 +91,13 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ೢ", Char.ConvertFromUtf32(&H11B8C))
         sb = sb.Replace("ೣ", Char.ConvertFromUtf32(&H11B8D))
         sb = sb.Replace("ೆ", Char.ConvertFromUtf32(&H11B8E))
-        sb = sb.Replace("ೆ" & ChrW(&H200C), Char.ConvertFromUtf32(&H11B8F))
-        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ವು", Char.ConvertFromUtf32(&H11B90))
-        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ಯು", Char.ConvertFromUtf32(&H11B91))
         sb = sb.Replace("ೇ", Char.ConvertFromUtf32(&H11B92))
         sb = sb.Replace("ೈ", Char.ConvertFromUtf32(&H11B93))
-        sb = sb.Replace("ಒ", Char.ConvertFromUtf32(&H11B94))
-        sb = sb.Replace("ಓ", Char.ConvertFromUtf32(&H11B95))
-        sb = sb.Replace("ೆ" & ChrW(&H200C) & "ಯಿ", Char.ConvertFromUtf32(&H11B96))
-        sb = sb.Replace("ಾ" & ChrW(&H200C) & "ಯಿ", Char.ConvertFromUtf32(&H11B97))
+        sb = sb.Replace("ೊ", Char.ConvertFromUtf32(&H11B94))
+        sb = sb.Replace("ೋ", Char.ConvertFromUtf32(&H11B95))
         sb = sb.Replace("್", Char.ConvertFromUtf32(&H11B98))
         sb = sb.Replace("ಽ", Char.ConvertFromUtf32(&H11B99))
         sb = sb.Replace("ಁ", Char.ConvertFromUtf32(&H11B9A))
-        sb = sb.Replace("ರ್", Char.ConvertFromUtf32(&H11B9B))
-        sb = sb.Replace("ರ್" & ChrW(&H200C), Char.ConvertFromUtf32(&H11B9C))
         ' Digits map to consecutive values starting at &H11BA6 for ೦, so ೩ gets &H11BA6 + 3 =
         ' &H11BA9.
         sb = sb.Replace("೦", Char.ConvertFromUtf32(&H11BA6))
@@ -157,6 +157,7 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಥ", Char.ConvertFromUtf32(&H11023))
         sb = sb.Replace("ದ", Char.ConvertFromUtf32(&H11024))
         sb = sb.Replace("ಧ", Char.ConvertFromUtf32(&H11025))
+        sb = sb.Replace("ನ಼", Char.ConvertFromUtf32(&H11037))
         sb = sb.Replace("ನ", Char.ConvertFromUtf32(&H11026))
         sb = sb.Replace("ಪ", Char.ConvertFromUtf32(&H11027))
         sb = sb.Replace("ಫ", Char.ConvertFromUtf32(&H11028))
@@ -174,9 +175,8 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಳ", Char.ConvertFromUtf32(&H11034))
         sb = sb.Replace("ೞ", Char.ConvertFromUtf32(&H11035))
         sb = sb.Replace("ಱ", Char.ConvertFromUtf32(&H11036))
-        sb = sb.Replace("ನ಼", Char.ConvertFromUtf32(&H11037))
-        sb = sb.Replace("ಾ", Char.ConvertFromUtf32(&H11038))
         sb = sb.Replace("ೕಾ", Char.ConvertFromUtf32(&H11039))
+        sb = sb.Replace("ಾ", Char.ConvertFromUtf32(&H11038))
         sb = sb.Replace("ಿ", Char.ConvertFromUtf32(&H1103A))
         sb = sb.Replace("ೀ", Char.ConvertFromUtf32(&H1103B))
         sb = sb.Replace("ು", Char.ConvertFromUtf32(&H1103C))
@@ -240,6 +240,7 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಫ", Char.ConvertFromUtf32(&H1111C))
         sb = sb.Replace("ಬ", Char.ConvertFromUtf32(&H1111D))
         sb = sb.Replace("ಭ", Char.ConvertFromUtf32(&H1111E))
+        sb = sb.Replace("ಮಯ಼", Char.ConvertFromUtf32(&H11134))
         sb = sb.Replace("ಮ", Char.ConvertFromUtf32(&H1111F))
         ' ಯ followed by the nukta (಼) has to be matched before the bare ಯ on the next line.
         ' Swapped, the order would turn ಯ into its own code point and leave the nukta behind as a
@@ -264,7 +265,6 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ೊ", Char.ConvertFromUtf32(&H11131))
         sb = sb.Replace("ೌ", Char.ConvertFromUtf32(&H11132))
         sb = sb.Replace("್", Char.ConvertFromUtf32(&H11133))
-        sb = sb.Replace("ಮಯ಼", Char.ConvertFromUtf32(&H11134))
 
         ' Digit values run from &H11136 for ೦ up to &H1113F for ೯, one apart.
         sb = sb.Replace("೦", Char.ConvertFromUtf32(&H11136))
@@ -284,7 +284,7 @@ Partial Public Class clsIL2IL
     ''' Same in-place contract. ಎ, ಒ, ಋ, ಷ and ಳ have no line here and stay Kannada.
     ''' </summary>
     Private Function TargetTakriHandler(sb As System.Text.StringBuilder) As Object
-        sb = sb.Replace("ಂ", ChrW(&HA880))
+        sb = sb.Replace("ಂ", Char.ConvertFromUtf32(&H116AB))
         sb = sb.Replace("ಅ", Char.ConvertFromUtf32(&H11680))
         sb = sb.Replace("ಆ", Char.ConvertFromUtf32(&H11681))
         sb = sb.Replace("ಇ", Char.ConvertFromUtf32(&H11682))
@@ -581,9 +581,9 @@ Partial Public Class clsIL2IL
         sb = sb.Replace("ಶ", ChrW(&HA8AF))
         sb = sb.Replace("ಷ", ChrW(&HA8B0))
         sb = sb.Replace("ಸ", ChrW(&HA8B1))
+        sb = sb.Replace("ಹ್", ChrW(&HA8B4))
         sb = sb.Replace("ಹ", ChrW(&HA8B2))
         sb = sb.Replace("ಳ", ChrW(&HA8B3))
-        sb = sb.Replace("ಹ್", ChrW(&HA8B4))
         sb = sb.Replace("ಾ", ChrW(&HA8B5))
         sb = sb.Replace("ಿ", ChrW(&HA8B6))
         sb = sb.Replace("ೀ", ChrW(&HA8B7))

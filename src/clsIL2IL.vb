@@ -533,7 +533,7 @@ Partial Public Class clsIL2IL
             strSource = strSource.Replace("ೢ", "್ಲ್ರು")
             strSource = strSource.Replace("ೣ", "್ಲ್ರು")
             strSource = strSource.Replace("ೆ", "ೇ")           'shifted upwards (1 point /char)
-            strSource = strSource.Replace("ರೊ", "ೋ")
+            strSource = strSource.Replace("ೊ", "ೋ")
             strSource = strSource.Replace("ೞ", "ಲ")           'Shift out by 1
             strSource = strSource.Replace("ೠ", "ರು")
             strSource = strSource.Replace("ೡ", "ಲ್ರು")
