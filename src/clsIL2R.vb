@@ -4,8 +4,9 @@ Namespace Lorbetra
 ''' Converts text in several Indic scripts into one Roman scheme using chained whole-string
 ''' replacements. Each converter follows the same plan. Vowel signs and the virama become text that
 ''' starts with the marker ¿. Consonants become their Roman form ending in the inherent a. A final
-''' pass deletes every "a¿", which drops the inherent vowel wherever a sign or virama follows. None
-''' of the functions declares a return type, so each returns an Object holding a String.
+''' pass deletes every "a¿", which drops the inherent vowel wherever a sign or virama follows; where
+''' a nukta apostrophe stands between, "a'¿" becomes "'". None of the functions declares a return
+''' type, so each returns an Object holding a String.
 ''' </summary>
 Public Class clsIL2R
     ''' <summary>
@@ -19,7 +20,7 @@ Public Class clsIL2R
         sb = sb.Replace("a'", "'a")
         sb = sb.Replace("A'", "'A")
         sb = sb.Replace("ai'", "'ai")
-        sb = sb.Replace("i'", "i'")
+        sb = sb.Replace("i'", "'i")
         sb = sb.Replace("I'", "'I")
         ' Two-letter vowels must run before the single-letter rule for their last letter. If "u'"
         ' ran first, "au'" would become "a'u" after the "a'" rule had already passed, and it would
@@ -145,6 +146,7 @@ Public Class clsIL2R
         sb.Replace("॥", "..")
         ' Must stay after every consonant rule. A consonant replaced later would keep its a next
         ' to the ¿, and both would remain in the output.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Dim asb As String = NuktaHandler(sb.ToString)
 
@@ -272,6 +274,7 @@ Public Class clsIL2R
         sb.Replace("८", "8")
         sb.Replace("९", "9")
         ' Must stay after every consonant rule, for the same reason as in the other converters.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
 
         ' Devanagari output also goes through NuktaHandler.
@@ -292,10 +295,10 @@ Public Class clsIL2R
         strInput = Replace(strInput, "ള്‍", "L'")
         strInput = Replace(strInput, "ല്‍", "l'")
         strInput = Replace(strInput, "ണ്‍", "N'")
-        strInput = Replace(strInput, "ൿ്‍", "k'")
+        strInput = Replace(strInput, "ക്‍", "k'")
         strInput = Replace(strInput, "മ്‍", "m'")
-        strInput = Replace(strInput, "യ്‍", "N'")
-        strInput = Replace(strInput, "ഴ്‍", "N'")
+        strInput = Replace(strInput, "യ്‍", "j'")
+        strInput = Replace(strInput, "ഴ്‍", "Z'")
 
         ' Single-character chillus get the same Roman forms as the joined spellings above, so both
         ' spellings give identical output.
@@ -502,6 +505,7 @@ Public Class clsIL2R
         sb.Replace("॥", "..")
         ' Must stay after every consonant rule so that the virama markers from
         ' SourceGurmukhiHandler can join the consonants.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Dim asb As String = sb.ToString
         Return asb
@@ -518,6 +522,12 @@ Public Class clsIL2R
         Dim sb As New StringBuilder()
         sb.Append(" " + strSource)
         'meaningful letters
+        ' Consonants written with the nukta come first, so their base letter does not match alone.
+        sb = sb.Replace("ੱਖ਼", "ਖ਼੍ਖ਼")
+        sb = sb.Replace("ੱਗ਼", "ਗ਼੍ਗ਼")
+        sb = sb.Replace("ੱਜ਼", "ਜ਼੍ਜ਼")
+        sb = sb.Replace("ੱੜ", "ੜ੍ੜ")
+        sb = sb.Replace("ੱਫ਼", "ਫ਼੍ਫ਼")
         sb = sb.Replace("ੱਕ", "ਕ੍ਕ")
         sb = sb.Replace("ੱਖ", "ਖ੍ਖ")
         sb = sb.Replace("ੱਗ", "ਗ੍ਗ")
@@ -545,17 +555,12 @@ Public Class clsIL2R
         sb = sb.Replace("ੱਮ", "ਮ੍ਮ")
         sb = sb.Replace("ੱਯ", "ਯ੍ਯ")
         sb = sb.Replace("ੱਰ", "ਰ੍ਰ")
-        sb = sb.Replace("ੱਲ", "ਲ੍ਲ")
         sb = sb.Replace("ੱਲ਼", "ਲ਼੍ਲ਼")
+        sb = sb.Replace("ੱਲ", "ਲ੍ਲ")
         sb = sb.Replace("ੱਵ", "ਵ੍ਵ")
         sb = sb.Replace("ੱਸ਼", "ਸ਼੍ਸ਼")
         sb = sb.Replace("ੱਸ", "ਸ੍ਸ")
         sb = sb.Replace("ੱਹ", "ਹ੍ਹ")
-        sb = sb.Replace("ੱਖ਼", "ਖ਼੍ਖ਼")
-        sb = sb.Replace("ੱਗ਼", "ਗ਼੍ਗ਼")
-        sb = sb.Replace("ੱਜ਼", "ਜ਼੍ਜ਼")
-        sb = sb.Replace("ੱੜ", "ੜ੍ੜ")
-        sb = sb.Replace("ੱਫ਼", "ਫ਼੍ਫ਼")
         Return sb.ToString()
 
     End Function
@@ -579,7 +584,7 @@ Public Class clsIL2R
         sb.Replace("ொ", "¿o") ' VowelSignOO 
         sb.Replace("ோ", "¿O") ' VowelSignOOO 
         sb.Replace("ௌ", "¿au") ' VowelSignAU 
-        sb.Replace("ௗ", "¿La") ' AUSignAUV 
+        sb.Replace("¿eௗ", "¿au") ' AUSignAUV 
         sb.Replace("ஂ", "M") ' Anusvara 
         sb.Replace("ஃ", "H") ' Visarga 
         sb.Replace("அ", "a") ' LetterA 
@@ -616,7 +621,7 @@ Public Class clsIL2R
         sb.Replace("ஷ", "sha") ' LetterSHA 
         sb.Replace("ஸ", "sa") ' LetterSA 
         sb.Replace("ஹ", "ha") ' LetterHA 
-        sb.Replace("0", "0") ' Digit0 
+        sb.Replace("௦", "0") ' Digit0 
         sb.Replace("௧", "1") ' DigitOne 
         sb.Replace("௨", "2") ' DigitTwo 
         sb.Replace("௩", "3") ' DigitThree 
@@ -829,6 +834,7 @@ Public Class clsIL2R
         sb.Replace("৷", ".") ' Fulstop
         sb.Replace("॥", "..") ' Doublefulstop
         ' Must stay after every consonant rule.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Dim asb As String = sb.ToString
         Return asb
@@ -934,6 +940,7 @@ Public Class clsIL2R
         ' Om gives "@M"; it is one of the few outputs that contain a character outside the letter
         ' scheme.
         sb.Replace("ॐ", "@M")
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         ' The nukta apostrophe written after the inherent a is moved in front of it here.
         Dim asb As String = NuktaHandler(sb.ToString)
@@ -1035,6 +1042,7 @@ Public Class clsIL2R
         sb.Replace("॥", "..") ' Doublefulstop
         sb.Replace("ॐ", "@M")
         ' Must stay after every consonant rule.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Return sb.ToString()
 
@@ -1069,8 +1077,8 @@ Public Class clsIL2R
         sb.Replace("্", "¿") ' BengaliVirama  
 
         sb.Replace("ঁ", "m'") ' Bengali Chandrabindu 
-        sb.Replace("ু", "u") ' BengaliU 
-        sb.Replace("ূ", "U") ' BengaliUU 
+        sb.Replace("ু", "¿u") ' BengaliU 
+        sb.Replace("ূ", "¿U") ' BengaliUU 
         sb.Replace("ং", "M") ' Bengali Anuswara 
         sb.Replace("ঃ", "H") ' BengaliVisarga 
         sb.Replace("অ", "a") ' BengaliA 
@@ -1144,6 +1152,7 @@ Public Class clsIL2R
         sb.Replace("॥", "..") ' Doublefulstop
         sb.Replace("ॐ", "@M")
         ' Must stay after every consonant rule.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Return sb.ToString()
 
@@ -1173,7 +1182,7 @@ Public Class clsIL2R
         sb.Replace("ୈ", "¿ai") ' Oriya AI 
         sb.Replace("ୋ", "¿o") ' Oriya Vowel OO 
         sb.Replace("ୌ", "¿au") ' Oriya Vowel AU 
-        sb.Replace("ଁ", "¿m'") ' Oriya Chandrabindu 
+        sb.Replace("ଁ", "m'") ' Oriya Chandrabindu 
         sb.Replace("ଂ", "M") ' Oriya Sign Anusvara 
         sb.Replace("ଃ", "H") ' Oriya Sign Visarga 
         sb.Replace("ଅ", "a") ' Oriya A 
@@ -1241,6 +1250,7 @@ Public Class clsIL2R
         sb.Replace("৷", ".") ' Fulstop
         sb.Replace("॥", "..") ' Doublefulstop
         ' Must stay after every consonant rule.
+        sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         Dim asb As String = sb.ToString
         Return asb
