@@ -283,6 +283,11 @@ Public Class frmTransliterationIL2ILText
     End Sub
 
     Private Sub cmdBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdBrowse.Click
+        ' The running batch reads txtfilelist and targetscript, and RunWorkerAsync would throw.
+        If bgw.IsBusy Then
+            MsgBox("Wait for the running batch to finish", MsgBoxStyle.Exclamation)
+            Exit Sub
+        End If
         If cboTargetScript.Text.Length = 0 Then
             MsgBox("Select Target Script", MsgBoxStyle.Critical)
             cboTargetScript.Focus()
@@ -296,9 +301,9 @@ Public Class frmTransliterationIL2ILText
             If (folderDlg.ShowDialog() = DialogResult.OK) Then
                 systemFolderPath = folderDlg.SelectedPath
                 ' AllDirectories also searches subfolders, and each output lands in a
-                ' "Translietration" plus script subfolder beside its input. A second run on the
-                ' same folder therefore reads the earlier outputs as input too.
-                txtfilelist = Directory.GetFiles(systemFolderPath, "*.txt", SearchOption.AllDirectories)
+                ' "Translietration" plus script subfolder beside its input. Those earlier outputs
+                ' are left out, so a second run on the same folder does not read them as input.
+                txtfilelist = Array.FindAll(Directory.GetFiles(systemFolderPath, "*.txt", SearchOption.AllDirectories), Function(f) Not Path.GetFileName(Path.GetDirectoryName(f)).StartsWith("Translietration"))
             Else
                 MsgBox("Select a Directory")
                 Exit Sub
@@ -322,7 +327,6 @@ Public Class frmTransliterationIL2ILText
         ' The worker reads targetscript, so the choice is fixed for the whole batch even if the
         ' combo box changes meanwhile.
         targetscript = cboTargetScript.Text
-        ' RunWorkerAsync throws InvalidOperationException if a batch is still running.
         bgw.RunWorkerAsync()
     End Sub
 
@@ -359,6 +363,7 @@ Public Class frmTransliterationIL2ILText
             Dim FileReader As StreamReader
             FileReader = File.OpenText(Item)
             Input = FileReader.ReadToEnd
+            FileReader.Close()
 
             If chkEnableR2IL.Checked = True Then
                 Output = clsR2IL.WelcomeR2IL(Input, targetscript, pbTransliterate)
@@ -370,16 +375,16 @@ Public Class frmTransliterationIL2ILText
                     RomanConvertedFile = Input
                     RomanConverter = New clsIL2R
                     Output = RomanConverter.Kannada2Roman(Input)
-                    Output = RomanConverter.Devanagari2Roman(Input)
-                    Output = RomanConverter.Assamese2Roman(Input)
-                    Output = RomanConverter.Bengali2Roman(Input)
-                    Output = RomanConverter.Gujarati2Roman(Input)
-                    Output = RomanConverter.Malayalam2Roman(Input)
-                    Output = RomanConverter.Odia2Roman(Input)
-                    Output = RomanConverter.Punjabi2Roman(Input)
-                    Output = RomanConverter.Tamil2Roman(Input)
-                    Output = RomanConverter.Telugu2Roman(Input)
-                    Output = ILConverter.SourceMeeteiHandler(Input, cboTargetScript.Text)
+                    Output = RomanConverter.Devanagari2Roman(Output)
+                    Output = RomanConverter.Assamese2Roman(Output)
+                    Output = RomanConverter.Bengali2Roman(Output)
+                    Output = RomanConverter.Gujarati2Roman(Output)
+                    Output = RomanConverter.Malayalam2Roman(Output)
+                    Output = RomanConverter.Odia2Roman(Output)
+                    Output = RomanConverter.Punjabi2Roman(Output)
+                    Output = RomanConverter.Tamil2Roman(Output)
+                    Output = RomanConverter.Telugu2Roman(Output)
+                    Output = ILConverter.SourceMeeteiHandler(Output, targetscript)
                 End If
 
             End If

@@ -74,6 +74,60 @@ Public Class WindowTests
         Assert.That(Convert("Roman", "ಕನ್ನಡ नमस्ते ସଂସ୍କୃତ"), [Is].EqualTo("kannaDa namastE saMskxta"))
     End Sub
 
+    <TestCase("ꯀꯨ", "ku")>
+    <TestCase("କଁ", "kam'")>
+    Public Sub RomanDropsTheInherentABeforeASign(ByVal source As String, ByVal expected As String)
+        Assert.That(Convert("Roman", source), [Is].EqualTo(expected))
+    End Sub
+
+    <Test>
+    Public Sub RomanisersDropTheInherentAAfterANukta()
+        ' In the window's chain a later romaniser hides these; each is called on its own here.
+        Dim romaniser As New clsIL2R
+        Assert.That(romaniser.Devanagari2Roman("ज़िंदगी"), [Is].EqualTo("j'iMdagI"))
+        Assert.That(romaniser.Bengali2Roman("পড়া"), [Is].EqualTo("paD'A"))
+    End Sub
+
+    <TestCase("Tamil", "ಕಂಬ", "கம்ப")>
+    <TestCase("Meetei Mayek", "ಛಲ", "ꯁꯂ")>
+    <TestCase("Meetei Mayek", "ಫೆ", "ꯐꯦ")>
+    <TestCase("Syloti Nagri", "ಮರೊ", "ꠝꠞꠧ")>
+    <TestCase("Devanagari", "ம்க", "म्ग")>
+    <TestCase("Kannada", "ᰧᰣ ᰧᰣᰶ ᰴᰣ ᰩᰣ", "ಇ ಈ ಐ ಔ")>
+    <TestCase("Kannada", "ᰍ ᰎ ᰐ ᰓ ᰕ ᰣ", "ನ್ ಪ್ ಫ್ ಬ್ ಮ್ ಅ")>
+    <TestCase("Kannada", "ᰜᰛᰪ", "ಌ")>
+    <TestCase("Takri", "ಕಂ", "𑚊𑚫")>
+    Public Sub EachScriptRuleReachesItsLetters(ByVal target As String, ByVal source As String, ByVal expected As String)
+        Assert.That(Convert(target, source), [Is].EqualTo(expected))
+    End Sub
+
+    <Test>
+    Public Sub TuluRulesReachTheRephaAndTheOSign()
+        ' Tulu is not in the window's list; the engine takes it by name.
+        Assert.That(New clsIL2IL().WelcomeIL2IL("ರ್ಕ ಕೊ", "Tulu", form.pbTransliterate), [Is].EqualTo("𑮛𑭠 𑭠𑮔"))
+    End Sub
+
+    <Test>
+    Public Sub FileBatchWritesTheRomanisedFileAndClosesTheInput()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(folder)
+        ' The batch takes Windows paths; MONO_IOMAP lets this one stand for folder/a.txt.
+        Dim input As String = folder & "\a.txt"
+        File.WriteAllText(input, "ಕನ್ನಡ नमस्ते")
+        form.cboTargetScript.Text = "Roman"
+        ' The browse dialog fills these two fields before it starts the worker.
+        Dim fields As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        form.GetType().GetField("txtfilelist", fields).SetValue(form, New String() {input})
+        form.GetType().GetField("targetscript", fields).SetValue(form, "Roman")
+        form.bgw.RunWorkerAsync()
+        Do While form.bgw.IsBusy
+            Application.DoEvents()
+        Loop
+        Assert.That(File.ReadAllText(folder & "\TranslietrationRoman\a.txt").Trim(), [Is].EqualTo("kannaDa namastE"))
+        Assert.DoesNotThrow(Sub() Call New FileStream(input, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close())
+        Directory.Delete(folder, True)
+    End Sub
+
     <Test>
     Public Sub TargetScriptChoosesTargetFont()
         form.cboFontTarget.Items.Add("Mingzat")
