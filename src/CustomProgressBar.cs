@@ -25,14 +25,14 @@ public class CustomProgressBar : ProgressBar
         }
 
         // Calculate the progress width
-        int progressWidth = (int)((float)Value / Maximum * Width);
+        int progressWidth = (int)((float)(Value - Minimum) / (Maximum - Minimum) * Width);
 
         // Paint the progress
         if (progressWidth > 0)
         {
-            // The fill is scaled to Value over Maximum. For example, Value 25 with Maximum 100 on
-            // a 200-pixel-wide bar fills 50 pixels. When the width rounds down to 0, only the
-            // background shows.
+            // The fill is scaled to Value's place between Minimum and Maximum. For example, Value
+            // 25 with Minimum 0 and Maximum 100 on a 200-pixel-wide bar fills 50 pixels. When the
+            // width rounds down to 0, only the background shows.
             using (SolidBrush progressBrush = new SolidBrush(ColorScheme.ProgressColor))
             {
                 e.Graphics.FillRectangle(progressBrush, 0, 0, progressWidth, Height);

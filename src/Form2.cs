@@ -83,6 +83,8 @@ namespace Lorbetra
         
         // Flag to skip theme updates during move operations
         private bool skipThemeUpdatesOnMove = false;
+        // DPI seen by the last OnMove check; a move to a monitor with another DPI differs from it.
+        private float lastMoveDpi;
 
         public Form2(Form1 mainForm, AudioRecorder audioRecorder)
         {
@@ -95,6 +97,7 @@ namespace Lorbetra
             // Detect and apply theme
             DetectAndApplyTheme();
             UpdateScalingFactors();
+            lastMoveDpi = this.DeviceDpi;
             SetupControlDragHandlers();
             // Initialize button corner radius
             UpdateButtonCornerRadius();
@@ -162,7 +165,10 @@ namespace Lorbetra
                 {
                     // Mic and speaker icons always tint from the white resource images.
                     // Multiplying white by the tint gives exactly the scheme color.
+                    // The tinted images they replace are disposed; the originals are kept apart.
+                    micIcon.Image?.Dispose();
                     micIcon.Image = TintImage(originalMicIconImage, currentColorScheme.MicSpeakerIcons);
+                    speakerIcon.Image?.Dispose();
                     speakerIcon.Image = TintImage(originalspeakerIconImage, currentColorScheme.MicSpeakerIcons);
                 }
 
@@ -325,7 +331,8 @@ namespace Lorbetra
             // Create rounded path
             using (System.Drawing.Drawing2D.GraphicsPath path = CreateRoundedPath(actualRadius, new Rectangle(0, 0, this.Width, this.Height)))
             {
-                using (Graphics g = e.Graphics)
+                // The paint event owns this Graphics, so it is not disposed here.
+                Graphics g = e.Graphics;
                 {
                     // Enable anti-aliasing for smooth, rounded corners
                     g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias;
@@ -524,8 +531,9 @@ namespace Lorbetra
             {
                 float currentDpi = this.DeviceDpi;
                 UpdateScalingFactors();
-                if (Math.Abs(currentDpi - this.DeviceDpi) > 0.1f)
+                if (Math.Abs(currentDpi - lastMoveDpi) > 0.1f)
                 {
+                    lastMoveDpi = currentDpi;
                     UpdateButtonCornerRadius();
                     UpdateRoundedRegion();
                     ApplyColorScheme();
@@ -745,6 +753,7 @@ namespace Lorbetra
             }
             catch (Exception ex)
             {
+                MessageBox.Show(this, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }
 
@@ -762,6 +771,7 @@ namespace Lorbetra
             }
             catch (Exception ex)
             {
+                MessageBox.Show(this, ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error);
             }
         }
 

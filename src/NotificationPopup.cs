@@ -60,6 +60,8 @@ namespace Lorbetra
 
         private System.Drawing.Image originalAppIconImage;
 
+        // Kept so OnFormClosing can unsubscribe it from the static settings object.
+        private PropertyChangedEventHandler settingsChangedHandler;
         private IContainer components;
         private Label lblMicDetected;
         private Label lblAppName;
@@ -154,7 +156,7 @@ namespace Lorbetra
             SystemEvents.UserPreferenceChanged += SystemEvents_UserPreferenceChanged;
 
             // Subscribe to setting changes
-            Settings.Default.PropertyChanged += (sender, e) =>
+            settingsChangedHandler = (sender, e) =>
             {
                 // Only the theme setting matters here. Other setting changes leave the pop-up as
                 // it is.
@@ -164,6 +166,7 @@ namespace Lorbetra
                     DetectAndApplyTheme();
                 }
             };
+            Settings.Default.PropertyChanged += settingsChangedHandler;
         }
 
         // Set up mouse position checking
@@ -224,8 +227,10 @@ namespace Lorbetra
 
             btnDropDownMenu.Image = Settings.Default.Theme == "light" ? Properties.Resources.ic_keyboard_arrow_down : Properties.Resources.ic_keyboard_arrow_down_dark;
             // Makes a new 12x12 bitmap on every theme change so the close glyph fits inside the 32
-            // px round button.
+            // px round button; the one it replaces is disposed.
+            var oldCloseImage = btnClose.Image;
             btnClose.Image = Settings.Default.Theme == "light" ? new Bitmap(Properties.Resources.ic_close_black, 12, 12) : new Bitmap(Properties.Resources.ic_close_white, 12, 12);
+            oldCloseImage?.Dispose();
             btnClose.FlatAppearance.MouseOverBackColor = currentColorScheme.CloseBtnHoverBackground;
             btnClose.FlatAppearance.BorderSize = 0;
             btnClose.BackColor = currentColorScheme.CloseBtnBackground;
@@ -240,6 +245,7 @@ namespace Lorbetra
                 timerProgressBar.ColorScheme = currentColorScheme;
                 timerProgressBar.Invalidate();
             }
+            UpdateDropdownColors();
         }
 
         /// <summary>
@@ -508,8 +514,11 @@ namespace Lorbetra
             SetupDropdownMenuStyle();
 
 
+            // A menu closed by a click elsewhere is no longer open. A click on the dropdown button
+            // closes it too, and leaves the flag for BtnDropdownMenu_Click to clear.
             dropdownMenu.Closed += (s, args) =>
             {
+                isDropdownOpen = isDropdownOpen && btnDropDownMenu.RectangleToScreen(btnDropDownMenu.ClientRectangle).Contains(Cursor.Position);
             };
 
             this.Click += (s, args) =>
@@ -713,8 +722,8 @@ namespace Lorbetra
         }
 
         /// <summary>
-        /// isDropdownOpen is only cleared by this toggle. If the menu closes another way, the next
-        /// click closes it again rather than reopening it.
+        /// isDropdownOpen is cleared by this toggle, and by the menu's Closed handler when the menu
+        /// closes some other way, so the next click opens it again.
         /// </summary>
         private void BtnDropdownMenu_Click(object sender, EventArgs e)
         {
@@ -1065,6 +1074,7 @@ namespace Lorbetra
             // SystemEvents is static and keeps a reference to every subscriber. Without this, a
             // closed pop-up would still receive theme events.
             SystemEvents.UserPreferenceChanged -= SystemEvents_UserPreferenceChanged;
+            Settings.Default.PropertyChanged -= settingsChangedHandler;
             originalAppIconImage?.Dispose();
             base.OnFormClosing(e);
         }

@@ -219,7 +219,10 @@ namespace Lorbetra.Components
                     // The previous region is disposed only after the new one is in place, so the
                     // window is never left without a region.
                     var oldRegion = Region;
-                    Region = new Region((GraphicsPath)path.Clone());
+                    using (var clonedPath = (GraphicsPath)path.Clone())
+                    {
+                        Region = new Region(clonedPath);
+                    }
                     oldRegion?.Dispose();
                 }
             }

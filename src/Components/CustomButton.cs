@@ -14,6 +14,11 @@ namespace Lorbetra.Components
     public class CustomButton : Button
     {
         private int borderRadius = 40;
+        /// <summary>
+        /// The radius last asked for; resizing caps borderRadius at it, so a larger size lets the
+        /// radius grow back to it.
+        /// </summary>
+        private int requestedRadius = 40;
         private int borderSize = 0;
         private Color borderColor = Color.PaleVioletRed;
         private float opacity = 1.0f;
@@ -57,7 +62,8 @@ namespace Lorbetra.Components
             {
                 // Cap the radius at half the smaller side to keep the pill shape
                 int maxRadius = Math.Min(Width, Height) / 2;
-                borderRadius = Math.Max(0, Math.Min(value, maxRadius));
+                requestedRadius = Math.Max(0, value);
+                borderRadius = Math.Min(requestedRadius, maxRadius);
                 Invalidate();
             }
         }
@@ -215,11 +221,12 @@ namespace Lorbetra.Components
 
         private void Button_Resize(object? sender, EventArgs e)
         {
-            // Ensure border radius never exceeds what would create a complete pill shape
+            // Ensure border radius never exceeds what would create a complete pill shape, and
+            // never stays below the requested radius where the size allows it
             int maxRadius = Math.Min(Width, Height) / 2;
-            if (borderRadius > maxRadius)
+            if (borderRadius != Math.Min(requestedRadius, maxRadius))
             {
-                borderRadius = maxRadius;
+                borderRadius = Math.Min(requestedRadius, maxRadius);
                 Invalidate();
             }
         }
