@@ -658,16 +658,16 @@ namespace Lorbetra
                         // Create a memory stream but don't initialize real capture
                         memoryStream = new MemoryStream();
 
+                        // Send wave format once, before the timer's first chunk could send it too
+                        SendWaveFormat();
+                        isFirstChunk = false;
+
                         // Start timer just to send silent audio
                         this.processingTimer = new System.Threading.Timer(
                             GenerateSilentAudio,
                             null,
                             0,
                             ChunkDurationInMilliseconds);
-
-                        // Send wave format
-                        SendWaveFormat();
-
                         LogInfo("Silent audio generator started");
                         return;
                     }
@@ -1062,6 +1062,7 @@ namespace Lorbetra
                 // Reset internal state variables
                 currentMicLoudness = 0f;
                 currentSpeakerLoudness = 0f;
+                lock (speakerLoudnessLock) recentSpeakerLoudness.Clear();
                 currentMicDeviceId = null;
                 currentSpeakerDeviceId = null;
                 isMicSource = false;
@@ -1255,6 +1256,14 @@ namespace Lorbetra
                         prevIsMicSource = currentMicLoudness > currentSpeakerLoudness;
                     }
                     isMicSource = prevIsMicSource;
+
+                    // Speaker readings count for one chunk: a speaker that delivers no data until
+                    // the next chunk, as a loopback does once playback stops, counts as silent.
+                    lock (speakerLoudnessLock)
+                    {
+                        for (int i = 0; i < recentSpeakerLoudness.Count; i++) recentSpeakerLoudness[i] = 0;
+                        currentSpeakerLoudness = 0f;
+                    }
                 }
 
                 // Send wave format if this is the first chunk

@@ -82,13 +82,19 @@ namespace Lorbetra
                     isRunning = true;
                     return true;
                 }
-
-                return false;
             }
             catch (Exception)
             {
-                return false;
             }
+
+            // A tracker that did not start is released, so a retry does not leak it.
+            if (micTracker != null)
+            {
+                micTracker.OnMicActivityChanged -= OnMicActivityDetected;
+                micTracker.Dispose();
+                micTracker = null;
+            }
+            return false;
         }
 
         public void Stop()

@@ -3,6 +3,7 @@ using System.Runtime.InteropServices;
 using Microsoft.Web.WebView2.Core;
 using Newtonsoft.Json;
 using System.Diagnostics.CodeAnalysis;
+using System.Threading;
 using System.Threading.Tasks;
 using Serilog;
 using System.Runtime.CompilerServices;
@@ -33,6 +34,16 @@ namespace Lorbetra
         /// passed on that first call, so later starts keep sending chunks to that same view.
         /// </summary>
         private static AudioRecorder currentRecorder;
+        /// <summary>
+        /// Lets one start request run at a time, so a second one sees the first one's isRecording.
+        /// </summary>
+        private static readonly SemaphoreSlim startGate = new SemaphoreSlim(1, 1);
+        /// <summary>
+        /// The UI thread's context, taken from the page's requests. Results and audio chunks that
+        /// are ready on another thread are posted to it, because the WebView is reached from the
+        /// UI thread only.
+        /// </summary>
+        private static SynchronizationContext uiContext;
         
         // Native function - actual C++ implementation when available
         [DllImport("MathLib.dll", EntryPoint = "Add", CallingConvention = CallingConvention.Cdecl)]
@@ -561,6 +572,7 @@ namespace Lorbetra
         /// <param name="message">The message from JavaScript</param>
         public static void HandleMathOperation(CoreWebView2 webView, dynamic message)
         {
+            uiContext = SynchronizationContext.Current ?? uiContext;
             try
             {
                 // The message is dynamic, so a missing or mistyped field fails at run time and is
@@ -669,8 +681,16 @@ namespace Lorbetra
                             
                             // Start the recording in a background task
                             _ = Task.Run(async () => {
-                                bool result = await StartAudioRecording(webView, micDeviceId, speakerDeviceId);
-                                SendResultToWebView(webView, "startAudioRecordingResult", result);
+                                await startGate.WaitAsync();
+                                try
+                                {
+                                    bool result = await StartAudioRecording(webView, micDeviceId, speakerDeviceId);
+                                    SendResultToWebView(webView, "startAudioRecordingResult", result);
+                                }
+                                finally
+                                {
+                                    startGate.Release();
+                                }
                             });
                         }
                         catch (Exception ex)
@@ -723,6 +743,11 @@ namespace Lorbetra
             // results are not ordered by completion.
             if (webView == null)
                 return;
+            if (SynchronizationContext.Current == null && uiContext != null)
+            {
+                uiContext.Post(_ => SendResultToWebView(webView, resultType, result), null);
+                return;
+            }
                 
             try
             {
@@ -772,6 +797,11 @@ namespace Lorbetra
         {
             if (webView == null)
                 return;
+            if (SynchronizationContext.Current == null && uiContext != null)
+            {
+                uiContext.Post(_ => SendAudioRecordingToWebView(webView, base64Data, isMetadata), null);
+                return;
+            }
                 
             try
             {

@@ -103,6 +103,10 @@ namespace Lorbetra
                         {
                             captureDevices.Add((device, (IAudioSessionManager2)sessionManagerObj));
                         }
+                        else if (device != null && Marshal.IsComObject(device))
+                        {
+                            Marshal.ReleaseComObject(device);
+                        }
                     }
                     catch (Exception)
                     {}
@@ -509,6 +513,10 @@ namespace Lorbetra
 
         public void Dispose()
         {
+            // Stop runs first: it does nothing after disposed is set, so called afterwards it
+            // would release nothing. A second Dispose finds nothing left to stop.
+            Stop();
+
             // The disposed check and the set happen under the lock, so only the first caller goes
             // on.
             lock (lockObject)
@@ -519,7 +527,6 @@ namespace Lorbetra
                 disposed = true;
             }
 
-            Stop();
             GC.SuppressFinalize(this);
         }
 

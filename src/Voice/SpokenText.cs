@@ -189,9 +189,10 @@ public static class SpokenText
     private static readonly Regex Bullet = new("(?m)^([ \\t]*)[-*+•][ \\t]+", O);
     /// <summary>
     /// The backreference makes the closing marker equal the opening one, and non-space is required
-    /// inside each marker, so "2 * 3 * 4" is left alone.
+    /// inside each marker, so "2 * 3 * 4" is left alone. A marker with a letter or digit on its
+    /// outer side is inside a word, so "snake_case_name" and "2*3*4" are left alone too.
     /// </summary>
-    private static readonly Regex Emph   = new("(\\*{1,3}|_{1,3}|~~)(?=\\S)(.+?)(?<=\\S)\\1", O);
+    private static readonly Regex Emph   = new("(?<![\\p{L}\\p{N}])(\\*{1,3}|_{1,3}|~~)(?=\\S)(.+?)(?<=\\S)\\1(?![\\p{L}\\p{N}])", O);
     // Footnote markers only.
     private static readonly Regex Cite = new(
         @"[ \t]*(?:\[\^?\d{1,3}(?:[,\s]+\d{1,3})*\]|【[^】]{0,12}】)", O);

@@ -280,9 +280,10 @@ public static class WakeWord
         if (DateTime.UtcNow < _engineRetryAt) return null;   // back off after a failure
         var info = Pick();
         if (info is null) { Set(Status.NoRecognizer); return null; }
+        SpeechRecognitionEngine? eng = null;
         try
         {
-            var eng = new SpeechRecognitionEngine(info);
+            eng = new SpeechRecognitionEngine(info);
             // Wake grammars are built for the chosen recognizer's culture and kept so
             // ListenOnceAsync can reload them after dictation.
             _wakeGrammars = BuildWakeGrammars(info.Culture);
@@ -303,6 +304,8 @@ public static class WakeWord
         catch (Exception e)
         {
             Log.Info("speech engine: " + e.Message);
+            // The engine built above is not kept, so it is released here.
+            try { eng?.Dispose(); } catch (Exception x) { Log.Info("speech engine dispose: " + x.Message); }
             _engineRetryAt = DateTime.UtcNow.AddSeconds(15);
             Set(Status.NoMicrophone);
             return null;
