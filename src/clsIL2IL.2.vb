@@ -261,8 +261,8 @@ Partial Public Class clsIL2IL
         strOut = strOut.Replace("᥏", "೯")
         strSource = strOut.ToString
         If strTargetScript = "Roman" Then
-            Dim objKA As New clsIL2R
-            strSource = objKA.Kannada2Roman(strSource)
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function

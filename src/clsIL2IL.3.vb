@@ -538,10 +538,10 @@ Partial Public Class clsIL2IL
         ' into the optional romanisation step.
         strSource = bder.ToString()
         If strTargetScript = "Roman" Then
-            Dim o_il2r As New clsIL2R
+            Dim RomanConverter As New clsIL2R
             ' Romanisation always receives Kannada, including the leading space, never the
             ' original Lepcha.
-            strSource = o_il2r.Kannada2Roman(strSource)
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         ' The returned text still carries the leading space added at the start.
         Return strSource

@@ -79,8 +79,8 @@ Partial Public Class clsIL2IL
         If strTargetScript = "Roman" Then
             ' A new clsIL2R is created on every call. The leading space added above is part of the
             ' text handed to Kannada2Roman.
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -135,8 +135,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("ꠧ", "ೋ")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -229,8 +229,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("𑓙", "೯")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -338,8 +338,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace(ChrW(&HD806) & ChrW(&HDFAF), "೯")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -431,8 +431,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("𑁯", "೯")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -510,8 +510,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("𑄿", "೯")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -590,8 +590,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("𑛉", "೯")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -659,8 +659,8 @@ Partial Public Class clsIL2IL
         sbSourceScript = sbSourceScript.Replace("𑂺", "಼")
         strSource = sbSourceScript.ToString
         If strTargetScript = "Roman" Then
-            Dim objTTS As New clsIL2R
-            strSource = CStr(objTTS.Kannada2Roman(strSource))
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function

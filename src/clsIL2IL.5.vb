@@ -96,8 +96,8 @@ Partial Public Class clsIL2IL
         strSource = sbSource.ToString
         ' The result is already Kannada, which is why the Kannada romaniser serves Sharada too.
         If (strTargetScript = "Roman") Then
-            Dim objIAST2Roman As New clsIL2R
-            strSource = objIAST2Roman.Kannada2Roman(strSource)
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -197,8 +197,8 @@ Partial Public Class clsIL2IL
         strSource = sbSource.ToString
         ' The output is Kannada, so Kannada2Roman is used here as well.
         If (strTargetScript = "Roman") Then
-            Dim objIAST2Roman As New clsIL2R
-            strSource = objIAST2Roman.Kannada2Roman(strSource)
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Kannada2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -325,7 +325,7 @@ Partial Public Class clsIL2IL
                         ' replaced by the independent vowel. This relies on case 17 always
                         ' appending exactly one character.
                         prevChar = AscW(strSource(intCount - 1))
-                        If (prevChar.ToString = 43985) Then
+                        If (prevChar = 43985) Then
                             sbSource.Length -= 1
                             sbSource.Append("ও")
                         Else
@@ -338,7 +338,7 @@ Partial Public Class clsIL2IL
                     Case 38
                         ' Same look-back as case 35, giving এ.
                         prevChar = AscW(strSource(intCount - 1))
-                        If (prevChar.ToString = 43985) Then
+                        If (prevChar = 43985) Then
                             sbSource.Length -= 1
                             sbSource.Append("এ")
                         Else
@@ -347,7 +347,7 @@ Partial Public Class clsIL2IL
                     Case 39
                         ' Same look-back as case 35, giving ঔ.
                         prevChar = AscW(strSource(intCount - 1)) 'SIGN AU
-                        If (prevChar.ToString = 43985) Then
+                        If (prevChar = 43985) Then
                             sbSource.Length -= 1
                             sbSource.Append("ঔ")
                         Else
@@ -359,7 +359,7 @@ Partial Public Class clsIL2IL
                     Case 41
                         ' Same look-back as case 35, giving ঐ.
                         prevChar = AscW(strSource(intCount - 1)) 'SIGN AI
-                        If (prevChar.ToString = 43985) Then
+                        If (prevChar = 43985) Then
                             sbSource.Length -= 1
                             sbSource.Append("ঐ")
                         Else
@@ -404,8 +404,8 @@ Partial Public Class clsIL2IL
         strSource = sbSource.ToString
         ' Here the Bengali output is romanised with the Manipuri romaniser.
         If (strTargetScript = "Roman") Then
-            Dim IAST2RomanObject As New clsIL2R
-            strSource = IAST2RomanObject.Manipuri2Roman(strSource)
+            Dim RomanConverter As New clsIL2R
+            strSource = RomanConverter.Manipuri2Roman(strSource)
         End If
         Return strSource
     End Function
@@ -430,13 +430,13 @@ Partial Public Class clsIL2IL
             Case "Gurmukhi"
                 strTarget = TargetGurmukhiHandler(strTarget)
             Case "Gujarati"
-                strTarget = TargetGujarathiHandler(strTarget)
+                strTarget = TargetGujaratiHandler(strTarget)
             Case "Odia"
                 strTarget = TargetOdiaHandler(strTarget)
             Case "Telugu"
                 strTarget = TargetTeluguHandler(strTarget)
             Case "Malayalam"
-                strTarget = TargetMalayalamHandelr(strTarget)
+                strTarget = TargetMalayalamHandler(strTarget)
         End Select
         ' These removals run after the script handler for every target, including names not listed
         ' above.
@@ -534,7 +534,7 @@ Partial Public Class clsIL2IL
     ''' <summary>
     ''' Strips or replaces Malayalam characters and then forms chillu letters.
     ''' </summary>
-    Private Function TargetMalayalamHandelr(ByVal strtarget As System.Text.StringBuilder)
+    Private Function TargetMalayalamHandler(ByVal strtarget As System.Text.StringBuilder)
         strtarget = strtarget.Replace("ഁ", "ം")
         strtarget = strtarget.Replace(ChrW(&HD0D), "എ")
         strtarget = strtarget.Replace(ChrW(&HD11), "ഒ")

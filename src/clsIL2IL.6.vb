@@ -86,7 +86,7 @@ Partial Public Class clsIL2IL
         strTarget = strTarget.Replace(ChrW(&HC5F), "య")
         Return strTarget
     End Function
-    Private Function TargetGujarathiHandler(ByVal strTarget As StringBuilder)
+    Private Function TargetGujaratiHandler(ByVal strTarget As StringBuilder)
         ' The vocalic-L letters expand into a consonant plus a vowel sign, e.g. ઌ → લૃ, so each
         ' match adds one char.
         strTarget = strTarget.Replace("ઌ", "લૃ")

@@ -1292,7 +1292,7 @@ Partial Public Class clsIL2IL
             ' The loop steps through one UTF-16 code unit at a time. Every Meetei letter appended
             ' here is a single unit, and the virama case relies on that when it removes one unit.
             For intx As Integer = 0 To strTarget.Length - 1
-                code = AscW(strTarget.Chars(intx).ToString)
+                code = AscW(strTarget.Chars(intx))
 
                 Select Case code
                     Case 2404
@@ -1416,27 +1416,27 @@ Partial Public Class clsIL2IL
                         ' the loop, and only the characters appended before that point are kept.
                         ' The String from ToString is compared with the number through late-bound
                         ' numeric conversion.
-                        If AscW(strTarget.Chars(intx - 1)).ToString = 2453 Then
+                        If AscW(strTarget.Chars(intx - 1)) = 2453 Then
                             ' Shortening by one removes exactly the single consonant appended for
                             ' the previous character.
                             sb.Length = sb.Length - 1
                             sb.Append("ꯛ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2482 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2482 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯜ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2478 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2478 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯝ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2474 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2474 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯞ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2462 Or AscW(strTarget.Chars(intx - 1)).ToString = 2467 Or AscW(strTarget.Chars(intx - 1)).ToString = 2472 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2462 Or AscW(strTarget.Chars(intx - 1)) = 2467 Or AscW(strTarget.Chars(intx - 1)) = 2472 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯟ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2463 Or AscW(strTarget.Chars(intx - 1)).ToString = 2468 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2463 Or AscW(strTarget.Chars(intx - 1)) = 2468 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯠ")
-                        ElseIf AscW(strTarget.Chars(intx - 1)).ToString = 2457 Then
+                        ElseIf AscW(strTarget.Chars(intx - 1)) = 2457 Then
                             sb.Length = sb.Length - 1
                             sb.Append("ꯡ")
                         End If

@@ -7,83 +7,83 @@ Partial Public Class clsIL2IL
         Dim strTargetIndicScript As String = ProcessTransIL2IL(strSource, strTargetScript, pb).ToString  'Calling Principal Function for IL-IL Transliteration
 
         If strTargetScript = "Meetei Mayek" Then
-            Dim sb1_ As New System.Text.StringBuilder
-            sb1_ = sb1_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetAsBeManHandler(sb1_, "Manipuri").ToString
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetAsBeManHandler(sbTarget, "Manipuri").ToString
             strTargetIndicScript = TargetMeeteiHandler(strTargetIndicScript)              'Target Post-processing
         End If
 
         If strTargetScript = "Saurashtra" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            sb2_ = TargetKannadaHandler(sb2_)
-            strTargetIndicScript = TargetSaurashtraHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            sbTarget = TargetKannadaHandler(sbTarget)
+            strTargetIndicScript = TargetSaurashtraHandler(sbTarget)
         End If
 
         If strTargetScript = "Sharada" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetSharadaHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetSharadaHandler(sbTarget)
         End If
 
         If strTargetScript = "Kaithi" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetKaithiHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetKaithiHandler(sbTarget)
         End If
 
         If strTargetScript = "Takri" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetTakriHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetTakriHandler(sbTarget)
         End If
 
         If strTargetScript = "Chakma" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetChakmaHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetChakmaHandler(sbTarget)
         End If
 
         If strTargetScript = "Brahmi" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetBrahmiHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetBrahmiHandler(sbTarget)
         End If
 
         If strTargetScript = "Tulu" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetTuluHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetTuluHandler(sbTarget)
         End If
 
         If strTargetScript = "Tirhuta" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetTirhutaHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetTirhutaHandler(sbTarget)
         End If
 
         If strTargetScript = "Syloti Nagri" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetSylotiNagri(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetSylotiNagri(sbTarget)
         End If
 
         If strTargetScript = "Kharoshthi" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetKharoshthiHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetKharoshthiHandler(sbTarget)
         End If
 
         If strTargetScript = "Lepcha" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetLepchaHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetLepchaHandler(sbTarget)
         End If
 
         If strTargetScript = "Limbu" Then
-            Dim sb2_ As New System.Text.StringBuilder
-            sb2_ = sb2_.Append(strTargetIndicScript)
-            strTargetIndicScript = TargetLimbuHandler(sb2_)
+            Dim sbTarget As New System.Text.StringBuilder
+            sbTarget = sbTarget.Append(strTargetIndicScript)
+            strTargetIndicScript = TargetLimbuHandler(sbTarget)
         End If
 
         Return strTargetIndicScript.Trim
@@ -92,7 +92,7 @@ Partial Public Class clsIL2IL
     ''' <summary>
     ''' A templatic function that will load non-transliteratable characters for each new Indic script, disregarded for transliteration. 
     ''' </summary>
-    Private Function LoadNonTranslitaratbleChars()
+    Private Function LoadNonTransliterableChars()
         Dim sb As New Text.StringBuilder
 
         'Sanskrit- Devanagari
@@ -178,49 +178,49 @@ Partial Public Class clsIL2IL
         End If
         pb.Step = 1
 
-        Dim nonTranscher As String = LoadNonTranslitaratbleChars()
+        Dim nonTransliterableChars As String = LoadNonTransliterableChars()
         Dim strTargetIndicScript As New Text.StringBuilder
         Dim currentChar As Char
-        Dim charAscii As Integer
+        Dim charCode As Integer
         Dim codeDiff, codeDiffTarget As Short
         Dim inscriptCode As Char
 
-        For ka = 0 To strSource.Length - 1
+        For charIndex = 0 To strSource.Length - 1
 
-            currentChar = strSource(ka)
-            charAscii = AscW(currentChar)
+            currentChar = strSource(charIndex)
+            charCode = AscW(currentChar)
 
             codeDiff = 0
-            If nonTranscher.Contains(CStr(currentChar)) Then
+            If nonTransliterableChars.Contains(CStr(currentChar)) Then
                 codeDiff = 0
-            ElseIf 2304 <= charAscii And charAscii <= 2431 Then
+            ElseIf 2304 <= charCode And charCode <= 2431 Then
                 'Source: Devanagari 
                 codeDiff = 1
 
-            ElseIf 2432 <= charAscii And charAscii <= 2559 Then
+            ElseIf 2432 <= charCode And charCode <= 2559 Then
                 'Source: Bengali
                 codeDiff = 2
 
-            ElseIf 2560 <= charAscii And charAscii <= 2687 Then
+            ElseIf 2560 <= charCode And charCode <= 2687 Then
                 'Source: Gurmukhi 
                 codeDiff = 3
 
-            ElseIf 2688 <= charAscii And charAscii <= 2815 Then
+            ElseIf 2688 <= charCode And charCode <= 2815 Then
                 'Source: Gujarati
                 codeDiff = 4
-            ElseIf 2816 <= charAscii And charAscii <= 2943 Then
+            ElseIf 2816 <= charCode And charCode <= 2943 Then
                 'Source: Oriya
                 codeDiff = 5
-            ElseIf 2944 <= charAscii And charAscii <= 3071 Then
+            ElseIf 2944 <= charCode And charCode <= 3071 Then
                 'Source: Tamil
                 codeDiff = 6
-            ElseIf 3072 <= charAscii And charAscii <= 3199 Then
+            ElseIf 3072 <= charCode And charCode <= 3199 Then
                 'Source: Telugu
                 codeDiff = 7
-            ElseIf 3200 <= charAscii And charAscii <= 3327 Then
+            ElseIf 3200 <= charCode And charCode <= 3327 Then
                 'Source: Kannada
                 codeDiff = 8
-            ElseIf 3328 <= charAscii And charAscii <= 3455 Then
+            ElseIf 3328 <= charCode And charCode <= 3455 Then
                 'Source: Malayalam
                 codeDiff = 9
             End If
@@ -300,7 +300,7 @@ Partial Public Class clsIL2IL
             If codeDiff = 0 Then
                 strTargetIndicScript = strTargetIndicScript.Append(currentChar)
             Else
-                inscriptCode = ChrW(charAscii + (codeDiffTarget - codeDiff) * 128)
+                inscriptCode = ChrW(charCode + (codeDiffTarget - codeDiff) * 128)
                 strTargetIndicScript = strTargetIndicScript.Append(inscriptCode) 'append character by character
             End If
 
@@ -308,7 +308,7 @@ Partial Public Class clsIL2IL
         Next
 
 
-        strTargetIndicScript = CType(TargetPostProcessing(strTargetIndicScript, strTargetScript), Text.StringBuilder)
+        strTargetIndicScript = TargetPostProcessing(strTargetIndicScript, strTargetScript)
         Return strTargetIndicScript
     End Function
 

@@ -16,31 +16,31 @@ Public Class clsIL2R
     ''' apostrophe is moved, whatever produced it. Other apostrophes such as "m'" and "ng'a" are
     ''' left alone.
     ''' </summary>
-    Private Function NuktaHandler(ByVal sb As String)
-        sb = sb.Replace("a'", "'a")
-        sb = sb.Replace("A'", "'A")
-        sb = sb.Replace("ai'", "'ai")
-        sb = sb.Replace("i'", "'i")
-        sb = sb.Replace("I'", "'I")
+    Private Function NuktaHandler(ByVal strRoman As String)
+        strRoman = strRoman.Replace("a'", "'a")
+        strRoman = strRoman.Replace("A'", "'A")
+        strRoman = strRoman.Replace("ai'", "'ai")
+        strRoman = strRoman.Replace("i'", "'i")
+        strRoman = strRoman.Replace("I'", "'I")
         ' Two-letter vowels must run before the single-letter rule for their last letter. If "u'"
         ' ran first, "au'" would become "a'u" after the "a'" rule had already passed, and it would
         ' stay split. The same ordering holds for "ai'", "ae'" and "ao'" ahead of "i'", "e'" and
         ' "o'".
-        sb = sb.Replace("au'", "'au")
-        sb = sb.Replace("u'", "'u")
-        sb = sb.Replace("U'", "'U")
-        sb = sb.Replace("x'", "'x")
-        sb = sb.Replace("X'", "'X")
-        sb = sb.Replace("q'", "'q")
-        sb = sb.Replace("Q'", "'Q")
-        sb = sb.Replace("ae'", "'ae")
-        sb = sb.Replace("e'", "'e")
-        sb = sb.Replace("E'", "'E")
-        sb = sb.Replace("ao'", "'ao")
-        sb = sb.Replace("o'", "'o")
-        sb = sb.Replace("O'", "'O")
+        strRoman = strRoman.Replace("au'", "'au")
+        strRoman = strRoman.Replace("u'", "'u")
+        strRoman = strRoman.Replace("U'", "'U")
+        strRoman = strRoman.Replace("x'", "'x")
+        strRoman = strRoman.Replace("X'", "'X")
+        strRoman = strRoman.Replace("q'", "'q")
+        strRoman = strRoman.Replace("Q'", "'Q")
+        strRoman = strRoman.Replace("ae'", "'ae")
+        strRoman = strRoman.Replace("e'", "'e")
+        strRoman = strRoman.Replace("E'", "'E")
+        strRoman = strRoman.Replace("ao'", "'ao")
+        strRoman = strRoman.Replace("o'", "'o")
+        strRoman = strRoman.Replace("O'", "'O")
 
-        Return sb
+        Return strRoman
     End Function
     ''' <summary>
     ''' Worked example: ಕಾ becomes "ka" plus "¿A", giving "ka¿A" and then "kA". ಕ್ becomes "ka¿" and
@@ -148,9 +148,7 @@ Public Class clsIL2R
         ' to the ¿, and both would remain in the output.
         sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
-        Dim asb As String = NuktaHandler(sb.ToString)
-
-        Return asb
+        Return NuktaHandler(sb.ToString)
     End Function
     ''' <summary>
     ''' Same plan as Kannada, with a raw-string pass first for sequences that contain the virama.
@@ -278,9 +276,7 @@ Public Class clsIL2R
         sb.Replace("a¿", "")
 
         ' Devanagari output also goes through NuktaHandler.
-        Dim asb As String = NuktaHandler(sb.ToString)
-
-        Return asb
+        Return NuktaHandler(sb.ToString)
     End Function
     Public Function Malayalam2Roman(ByVal strInput As String)
         ' ൌ is rewritten to ൗ on the raw string; both forms end up as "¿au" in the sign list.
@@ -402,8 +398,7 @@ Public Class clsIL2R
         sb.Replace("a¿", "")
         sb.Replace("৷", ".")
         sb.Replace("॥", "..")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
     End Function
     ''' <summary>
     ''' Addak is expanded into doubled consonants first. For example, ਪੱਕਾ becomes ਪਕ੍ਕਾ and then
@@ -507,8 +502,7 @@ Public Class clsIL2R
         ' SourceGurmukhiHandler can join the consonants.
         sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
 
     End Function
 
@@ -640,8 +634,7 @@ Public Class clsIL2R
         sb.Replace("৷", ".") ' Fulstop
         sb.Replace("॥", "..") ' Doublefulstop
         sb.Replace("a¿", "")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
 
     End Function
 
@@ -739,8 +732,7 @@ Public Class clsIL2R
         sb.Replace("৷", ".") ' Fulstop
         sb.Replace("॥", "..") ' Doublefulstop
         sb.Replace("a¿", "")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
     End Function
 
     ''' <summary>
@@ -836,8 +828,7 @@ Public Class clsIL2R
         ' Must stay after every consonant rule.
         sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
 
     End Function
 
@@ -943,9 +934,7 @@ Public Class clsIL2R
         sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
         ' The nukta apostrophe written after the inherent a is moved in front of it here.
-        Dim asb As String = NuktaHandler(sb.ToString)
-
-        Return asb
+        Return NuktaHandler(sb.ToString)
 
     End Function
     ''' <summary>
@@ -1252,8 +1241,7 @@ Public Class clsIL2R
         ' Must stay after every consonant rule.
         sb.Replace("a'¿", "'")
         sb.Replace("a¿", "")
-        Dim asb As String = sb.ToString
-        Return asb
+        Return sb.ToString
 
     End Function
 

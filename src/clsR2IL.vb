@@ -64,72 +64,72 @@ Partial Module clsR2IL
             ' WelcomeIL2IL. The same bar is passed to both stages. The final target name goes
             ' through unchanged, so the second stage receives the requested script.
             Case "Meetei Mayek"
-                Dim IL2ILg As New clsIL2IL()
-                strSource = IL2ILg.WelcomeIL2IL(BengaliTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(BengaliTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Saurashtra"
-                Dim IL2ILa As New clsIL2IL()
-                strSource = IL2ILa.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
             Case "Sharada"
-                Dim IL2ILb As New clsIL2IL()
-                strSource = IL2ILb.WelcomeIL2IL(DevanagariTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(DevanagariTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Kaithi"
-                Dim IL2ILb As New clsIL2IL()
-                strSource = IL2ILb.WelcomeIL2IL(DevanagariTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(DevanagariTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Takri"
-                Dim IL2ILc As New clsIL2IL()
-                strSource = IL2ILc.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
 
             Case "Chakma"
-                Dim IL2ILc1 As New clsIL2IL()
-                strSource = IL2ILc1.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
 
             Case "Brahmi"
-                Dim IL2ILc2 As New clsIL2IL()
-                strSource = IL2ILc2.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
 
             Case "Tulu"
-                Dim IL2ILc3 As New clsIL2IL()
-                strSource = IL2ILc3.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
 
             Case "Tirhuta"
-                Dim IL2ILd As New clsIL2IL()
-                strSource = IL2ILd.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
 
             Case "Syloti Nagri"
-                Dim IL2ILs As New clsIL2IL()
-                strSource = IL2ILs.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
 
             Case "Kharoshthi"
-                Dim IL2ILk As New clsIL2IL()
-                strSource = IL2ILk.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Lepcha"
-                Dim IL2ILl As New clsIL2IL()
-                strSource = IL2ILl.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Limbu"
-                Dim IL2ILk1 As New clsIL2IL()
-                strSource = IL2ILk1.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
             Case "Multani"
-                Dim IL2ILm As New clsIL2IL()
-                strSource = IL2ILm.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
+                Dim ILConverter As New clsIL2IL()
+                strSource = ILConverter.WelcomeIL2IL(KannadaTrans(strSource, pb), strTargetScript, pb)
                 Return strSource
                 'toplevelend----------------------------------------------
             Case Else

@@ -7,7 +7,7 @@ Public Class frmTransliterationIL2ILText
     ''' <summary>
     ''' Set when the worker starts; the elapsed time in the status is measured from here.
     ''' </summary>
-    Dim T1 As DateTime
+    Dim batchStart As DateTime
     Dim systemFolderPath As String
     Dim txtfilelist() As String
     Dim targetscript As String
@@ -15,11 +15,11 @@ Public Class frmTransliterationIL2ILText
     ''' <summary>
     ''' This yields the ten names cycled by TTPtitleChange; titleIndex must stay below this length.
     ''' </summary>
-    Dim ttpTS() As String = title.Split("|"c)
+    Dim ttpTitles() As String = title.Split("|"c)
     Dim titleIndex As Int16 = 0
 
 
-    Private Sub frmTranliterationIL2IL_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmTransliterationIL2ILText_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         ' Both panes stay disabled until a target script is chosen.
         ' cboTargetScript_SelectedIndexChanged enables them.
@@ -335,7 +335,7 @@ Public Class frmTransliterationIL2ILText
     ''' SetLabelText_ThreadSafe does.
     ''' </summary>
     Private Sub bgw_DoWork(ByVal sender As System.Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bgw.DoWork
-        T1 = Now
+        batchStart = Now
         ReadInput()
     End Sub
 
@@ -358,8 +358,7 @@ Public Class frmTransliterationIL2ILText
         ' Files are processed in the order GetFiles returned them. The counter in the status shows
         ' files done out of the total.
         For loopIndex = 0 To txtfilelist.Count - 1
-            Item = txtfilelist(loopIndex).ToString
-            Dim RomanConvertedFile As String
+            Item = txtfilelist(loopIndex)
             Dim FileReader As StreamReader
             FileReader = File.OpenText(Item)
             Input = FileReader.ReadToEnd
@@ -372,7 +371,6 @@ Public Class frmTransliterationIL2ILText
                 Output = ILConverter.WelcomeIL2IL(Input, targetscript, pbTransliterate)
 
                 If targetscript = "Roman" Then
-                    RomanConvertedFile = Input
                     RomanConverter = New clsIL2R
                     Output = RomanConverter.Kannada2Roman(Input)
                     Output = RomanConverter.Devanagari2Roman(Output)
@@ -396,8 +394,8 @@ Public Class frmTransliterationIL2ILText
             ' Example: "C:\in\a.txt" with target Tamil gives "C:\in\TranslietrationTamil\a.txt".
             ' Both paths need a backslash in Item, or LastIndexOf returns -1 and Substring throws.
             OutputPath = Item.Insert((Item.LastIndexOf("\")), "\Translietration" + targetscript)
-            WriteOutput(OutputPath.ToString, Output)
-            SetLabelText_ThreadSafe(lblStatus, "Time Elapsed: " + (Now - T1).ToString + "   |   Files : " + (loopIndex + 1).ToString + "/" + (txtfilelist.Count.ToString))
+            WriteOutput(OutputPath, Output)
+            SetLabelText_ThreadSafe(lblStatus, "Time Elapsed: " + (Now - batchStart).ToString + "   |   Files : " + (loopIndex + 1).ToString + "/" + (txtfilelist.Count.ToString))
             Application.DoEvents()
         Next
 
@@ -435,9 +433,9 @@ Public Class frmTransliterationIL2ILText
     ''' tenth.
     ''' </summary>
     Private Sub TTPtitleChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboFontSource.MouseHover, cboFontTarget.MouseHover, chkEnableR2IL.MouseHover, cboTargetScript.MouseHover, CmdClear.MouseHover, txtSource.MouseHover, txtTarget.MouseHover
-        ttp.ToolTipTitle = ttpTS(titleIndex)
+        ttp.ToolTipTitle = ttpTitles(titleIndex)
         titleIndex = titleIndex + 1
-        If titleIndex = ttpTS.Length Then
+        If titleIndex = ttpTitles.Length Then
             titleIndex = 0
         End If
     End Sub
