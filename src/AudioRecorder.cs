@@ -581,10 +581,10 @@ namespace Lorbetra
                     {
                         if (i + 2 < bytesRecorded)
                         {
-                            // Fix for 24-bit conversion
-                            int value = ((int)buffer[i] << 8 |
-                                       (int)buffer[i + 1] << 16 |
-                                       (int)buffer[i + 2] << 24);
+                            // A 24-bit sample fills the top three bytes of the int
+                            int value = (buffer[i] << 8 |
+                                       buffer[i + 1] << 16 |
+                                       buffer[i + 2] << 24);
                             sample = value / 2147483648f;
                         }
                     }
@@ -747,19 +747,6 @@ namespace Lorbetra
                             ChunkDurationInMilliseconds);
                     }
 
-                    var timestamp = DateTime.Now.ToString("yyyyMMdd_HHmmss");
-                    string desktopPath = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
-                    if (mixerWaveProvider != null)
-                    {
-                        try
-                        {
-                            string outputPath = Path.Combine(desktopPath, "mixed_audio_" + timestamp + ".wav");
-                        }
-                        catch (Exception ex)
-                        {
-                            LogError($"Failed to create mixed audio file writer: {ex.Message}");
-                        }
-                    }
                     LogInfo("Recording started successfully");
                 }
                 catch (Exception ex)
@@ -1304,7 +1291,7 @@ namespace Lorbetra
             // The header is plain JSON, not base64, and it is sent with the second callback
             // argument true. For the 16 kHz/16-bit/mono format it reads
             // {"numberOfChannels":1,"bytesPerSample":2,"sampleFrequency":16000}.
-            string base64WaveFormat = JsonConvert.SerializeObject(new
+            string waveFormatJson = JsonConvert.SerializeObject(new
             {
                 numberOfChannels = desiredWaveFormat.Channels,
                 bytesPerSample = desiredWaveFormat.BitsPerSample / 8,
@@ -1313,7 +1300,7 @@ namespace Lorbetra
 
             try
             {
-                onAudioChunkAvailable?.Invoke(base64WaveFormat, true, false);
+                onAudioChunkAvailable?.Invoke(waveFormatJson, true, false);
             }
             catch (Exception ex)
             {

@@ -173,10 +173,10 @@ namespace Lorbetra
             try
             {
                 // Check if this is an application we care about
-                var friendlyApp = Path.GetFileName(eventData.ProcessName?.ToLowerInvariant() ?? "");
+                var exeName = Path.GetFileName(eventData.ProcessName?.ToLowerInvariant() ?? "");
                 // The app's own process is ignored so its own microphone use does not trigger the
                 // overlay.
-                if (friendlyApp == "lorbetra.exe" || friendlyApp == "lorbetra")
+                if (exeName == "lorbetra.exe" || exeName == "lorbetra")
                 {
                     return false;
                 }
@@ -190,7 +190,7 @@ namespace Lorbetra
 
                 // The mapping keys are lower case, and the name was lowercased above, so the
                 // comparison ignores case.
-                if (!processMapping.ContainsKey(friendlyApp))
+                if (!processMapping.ContainsKey(exeName))
                 {
                     return false; // Not a target application
                 }
@@ -308,9 +308,7 @@ namespace Lorbetra
                     return new List<UpcomingMeeting>();
 
                 // Get closest upcoming meetings
-                var upcomingMeetings = MeetingDetectionUtils.Instance.GetThreeClosestUpcomingMeetings(meetingsJson);
-
-                return upcomingMeetings;
+                return MeetingDetectionUtils.Instance.GetThreeClosestUpcomingMeetings(meetingsJson);
             }
             catch (Exception ex)
             {

@@ -18,16 +18,16 @@ namespace Lorbetra
             // item's content area is repainted either way.
             if (e.Item.Selected)
             {
-                using (var path = new SolidBrush(colorScheme.DropdownHover))
+                using (var brush = new SolidBrush(colorScheme.DropdownHover))
                 {
-                    e.Graphics.FillRectangle(path, e.Item.ContentRectangle);
+                    e.Graphics.FillRectangle(brush, e.Item.ContentRectangle);
                 }
             }
             else
             {
-                using (var path = new SolidBrush(colorScheme.DropdownBackground))
+                using (var brush = new SolidBrush(colorScheme.DropdownBackground))
                 {
-                    e.Graphics.FillRectangle(path, e.Item.ContentRectangle);
+                    e.Graphics.FillRectangle(brush, e.Item.ContentRectangle);
                 }
             }
         }

@@ -79,7 +79,7 @@ namespace Lorbetra
         // Store original images
         private Image originalPictureBox1Image;
         private Image originalMicIconImage = Properties.Resources.ic_mic_white; // White mic from resources
-        private Image originalspeakerIconImage = Properties.Resources.ic_speak_white; // White speaker from resources
+        private Image originalSpeakerIconImage = Properties.Resources.ic_speak_white; // White speaker from resources
         
         // Flag to skip theme updates during move operations
         private bool skipThemeUpdatesOnMove = false;
@@ -169,7 +169,7 @@ namespace Lorbetra
                     micIcon.Image?.Dispose();
                     micIcon.Image = TintImage(originalMicIconImage, currentColorScheme.MicSpeakerIcons);
                     speakerIcon.Image?.Dispose();
-                    speakerIcon.Image = TintImage(originalspeakerIconImage, currentColorScheme.MicSpeakerIcons);
+                    speakerIcon.Image = TintImage(originalSpeakerIconImage, currentColorScheme.MicSpeakerIcons);
                 }
 
                 // Update audio bars
@@ -191,7 +191,7 @@ namespace Lorbetra
                     this.Invalidate();
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
         }
@@ -213,7 +213,7 @@ namespace Lorbetra
                 {
                     DetectAndApplyTheme();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -404,7 +404,7 @@ namespace Lorbetra
                 // top-left arc.
                 path.CloseFigure();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // Fallback: just add a rectangle
                 path.Reset();
@@ -435,20 +435,20 @@ namespace Lorbetra
                 g.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic;
 
                 // Extract RGB components from tint color
-                float r = tintColor.R / 255f;
-                float g_val = tintColor.G / 255f;
-                float b = tintColor.B / 255f;
-                float a = tintColor.A / 255f;
+                float red = tintColor.R / 255f;
+                float green = tintColor.G / 255f;
+                float blue = tintColor.B / 255f;
+                float alpha = tintColor.A / 255f;
 
                 // Create color matrix to tint the image
                 // Using a matrix that multiplies each channel by the tint color
                 // This preserves the alpha channel and applies the tint
                 System.Drawing.Imaging.ColorMatrix colorMatrix = new System.Drawing.Imaging.ColorMatrix(new float[][]
                 {
-                    new float[] { r, 0, 0, 0, 0 },
-                    new float[] { 0, g_val, 0, 0, 0 },
-                    new float[] { 0, 0, b, 0, 0 },
-                    new float[] { 0, 0, 0, a, 0 },
+                    new float[] { red, 0, 0, 0, 0 },
+                    new float[] { 0, green, 0, 0, 0 },
+                    new float[] { 0, 0, blue, 0, 0 },
+                    new float[] { 0, 0, 0, alpha, 0 },
                     new float[] { 0, 0, 0, 0, 1 }
                 });
 
@@ -511,7 +511,7 @@ namespace Lorbetra
                 UpdateRoundedRegion();
                 this.Invalidate();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
         }
@@ -838,7 +838,7 @@ namespace Lorbetra
                     playPauseBtn.Invalidate();
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
         }

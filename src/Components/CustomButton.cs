@@ -206,9 +206,9 @@ namespace Lorbetra.Components
             // the colour fainter.
             return Color.FromArgb(
                 (int)(255 * opacity),
-                (int)color.R,
-                (int)color.G,
-                (int)color.B);
+                color.R,
+                color.G,
+                color.B);
         }
 
         // Update colors when changing opacity

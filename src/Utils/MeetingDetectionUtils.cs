@@ -34,12 +34,11 @@ public sealed class MeetingDetectionUtils
                 {
                     // Parsed times may be local or UTC depending on the string's offset, while
                     // currentTime is UTC.
-                    var isValid = DateTime.Parse(m["end_time"].ToString()) > currentTime &&
+                    return DateTime.Parse(m["end_time"].ToString()) > currentTime &&
                         m["meeting_status"]?.ToString().ToUpper() == "NOT_STARTED" &&
                         m["show_cancelled"]?.ToObject<bool>() != true &&
                         m["is_instant_meeting"]?.ToObject<bool>() != true &&
                         m["latest_call_record"]?.ToObject<object>() == null;
-                    return isValid;
                 })
             .OrderBy(m => DateTime.Parse(m["start_time"].ToString()))
             .Take(3)
