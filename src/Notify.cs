@@ -21,7 +21,7 @@ public static class PushStore
 {
     public static event Action Changed;
 
-    private static readonly string File_ = System.IO.Path.Combine(AppPaths.Dir, "push_prefs.json");
+    private static readonly string FilePath = System.IO.Path.Combine(AppPaths.Dir, "push_prefs.json");
     private static readonly object Lock = new();
     /// <summary>
     /// Null until the first read. After that it is the only copy consulted, so later edits to the
@@ -38,8 +38,8 @@ public static class PushStore
         try
         {
             // Any read or parse error leaves an empty map, so every agent reports all kinds on.
-            _all = File.Exists(File_)
-                ? JsonSerializer.Deserialize<Dictionary<string, PushPrefs>>(File.ReadAllText(File_)) ?? new()
+            _all = File.Exists(FilePath)
+                ? JsonSerializer.Deserialize<Dictionary<string, PushPrefs>>(File.ReadAllText(FilePath)) ?? new()
                 : new();
         }
         catch
@@ -53,7 +53,7 @@ public static class PushStore
     {
         try
         {
-            AtomicFile.WriteAllText(File_, JsonSerializer.Serialize(_all, new JsonSerializerOptions { WriteIndented = true }));
+            AtomicFile.WriteAllText(FilePath, JsonSerializer.Serialize(_all, new JsonSerializerOptions { WriteIndented = true }));
         }
         catch (Exception e)
         {
@@ -101,12 +101,12 @@ public static class PushStore
             // A null object still marks the entry synced without changing any value.
             if (agentPrefs != null)
             {
-                p.Unread = B(agentPrefs, "unread", p.Unread);
-                p.Task = B(agentPrefs, "task", p.Task);
-                p.Escalation = B(agentPrefs, "escalation", p.Escalation);
-                p.Bell = B(agentPrefs, "bell", p.Bell);
-                p.Prompt = B(agentPrefs, "prompt", p.Prompt);
-                p.Governance = B(agentPrefs, "governance", p.Governance);
+                p.Unread = ReadBool(agentPrefs, "unread", p.Unread);
+                p.Task = ReadBool(agentPrefs, "task", p.Task);
+                p.Escalation = ReadBool(agentPrefs, "escalation", p.Escalation);
+                p.Bell = ReadBool(agentPrefs, "bell", p.Bell);
+                p.Prompt = ReadBool(agentPrefs, "prompt", p.Prompt);
+                p.Governance = ReadBool(agentPrefs, "governance", p.Governance);
             }
 
             p.Synced = true;
@@ -116,7 +116,7 @@ public static class PushStore
 
         // Keeps the current value when the key is missing or not a JSON boolean. Given bell false
         // and task set to the string yes, Bell turns off and Task stays as it was.
-        static bool B(System.Text.Json.Nodes.JsonObject o, string k, bool cur) => o[k] is System.Text.Json.Nodes.JsonValue v && v.TryGetValue<bool>(out var x) ? x : cur;
+        static bool ReadBool(System.Text.Json.Nodes.JsonObject o, string k, bool cur) => o[k] is System.Text.Json.Nodes.JsonValue v && v.TryGetValue<bool>(out var x) ? x : cur;
     }
 
     public static void Forget(string agentId)
@@ -215,8 +215,8 @@ public static class AppSettings
         }
         try
         {
-            _d = File.Exists(File_)
-                ? JsonSerializer.Deserialize<Data>(File.ReadAllText(File_)) ?? new()
+            _d = File.Exists(FilePath)
+                ? JsonSerializer.Deserialize<Data>(File.ReadAllText(FilePath)) ?? new()
                 : new();
         }
         catch
@@ -230,7 +230,7 @@ public static class AppSettings
     {
         try
         {
-            AtomicFile.WriteAllText(File_, JsonSerializer.Serialize(_d, new JsonSerializerOptions { WriteIndented = true }));
+            AtomicFile.WriteAllText(FilePath, JsonSerializer.Serialize(_d, new JsonSerializerOptions { WriteIndented = true }));
         }
         catch (Exception e)
         {
@@ -277,7 +277,7 @@ public static class AppSettings
         set { lock (Lock) { if (D().TrayTipShown == value) return; D().TrayTipShown = value; Save(); } }
     }
 
-    private static readonly string File_ = System.IO.Path.Combine(AppPaths.Dir, "settings.json");
+    private static readonly string FilePath = System.IO.Path.Combine(AppPaths.Dir, "settings.json");
     private static readonly object Lock = new();
 
     private sealed class Data

@@ -21,7 +21,7 @@ public static class SecureStore
 {
     private const string MutexName = "net.fenvebex.lorbetra.windows.securestore";
 
-    private static readonly string File_ = System.IO.Path.Combine(AppPaths.Dir, "secure.json");
+    private static readonly string FilePath = System.IO.Path.Combine(AppPaths.Dir, "secure.json");
     private static readonly object Lock = new();
     private static readonly byte[] Entropy = Encoding.UTF8.GetBytes("net.fenvebex.lorbetra.windows.v1");
 
@@ -46,7 +46,7 @@ public static class SecureStore
 
     private static Dictionary<string, string> Load()
     {
-        if (!File.Exists(File_))
+        if (!File.Exists(FilePath))
         {
             return new Dictionary<string, string>();
         }
@@ -56,7 +56,7 @@ public static class SecureStore
             byte[] sealedBytes;
             try
             {
-                sealedBytes = File.ReadAllBytes(File_);
+                sealedBytes = File.ReadAllBytes(FilePath);
             }
             catch (FileNotFoundException)
             {
@@ -77,7 +77,7 @@ public static class SecureStore
             catch (Exception e) when (e is CryptographicException || e is JsonException || e is DecoderFallbackException)
             {
                 Log.Info("secure store unusable, set aside: " + e.GetType().Name);
-                try { File.Move(File_, File_ + ".bad", true); } catch { }
+                try { File.Move(FilePath, FilePath + ".bad", true); } catch { }
                 return new Dictionary<string, string>();
             }
         }
@@ -88,7 +88,7 @@ public static class SecureStore
 
     private static void Save(Dictionary<string, string> d)
     {
-        AtomicFile.WriteAllBytes(File_, Seal(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(d))));
+        AtomicFile.WriteAllBytes(FilePath, Seal(Encoding.UTF8.GetBytes(JsonSerializer.Serialize(d))));
     }
 
     private static T Exclusive<T>(Func<T> work)

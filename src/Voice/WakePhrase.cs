@@ -64,16 +64,16 @@ public static class WakePhrase
         // "milli".
         var folded = words.Select(Fold).ToArray();
 
-        int name;
-        if (NameSet.Contains(folded[0])) name = 1;
-        else if (CallSet.Contains(folded[0]) && folded.Length >= 2 && NameAfterCallSet.Contains(folded[1])) name = 2;
+        int nameEnd;
+        if (NameSet.Contains(folded[0])) nameEnd = 1;
+        else if (CallSet.Contains(folded[0]) && folded.Length >= 2 && NameAfterCallSet.Contains(folded[1])) nameEnd = 2;
         else if (CallSet.Contains(folded[0]) && folded.Length >= 3
-            && CallSet.Contains(folded[1]) && NameAfterCallSet.Contains(folded[2])) name = 3;
+            && CallSet.Contains(folded[1]) && NameAfterCallSet.Contains(folded[2])) nameEnd = 3;
         else return null;
 
-        // "hey lorbetra um what time is it" sets name to 2, the filler "um" is skipped so i is 3, and
-        // the question is "what time is it".
-        int i = name;
+        // "hey lorbetra um what time is it" sets nameEnd to 2, the filler "um" is skipped so i is 3,
+        // and the question is "what time is it".
+        int i = nameEnd;
         while (i < folded.Length && LeadFillers.Contains(folded[i])) i++;
 
         // The question keeps its original casing, accents and punctuation; only the match is folded.

@@ -48,11 +48,11 @@ public static class WakeWord
     private static Grammar[] _wakeGrammars = Array.Empty<Grammar>();
     private static DictationGrammar? _dictation;
     /// <summary>
-    /// _wanted is the Start/Stop switch and _page mirrors AgentOnScreen. _recognizing is true from
-    /// each RecognizeAsync call until OnCompleted runs on the UI thread. _holds counts the open
-    /// Hold handles.
+    /// _wanted is the Start/Stop switch and _agentOnScreen mirrors AgentOnScreen. _recognizing is
+    /// true from each RecognizeAsync call until OnCompleted runs on the UI thread. _holds counts
+    /// the open Hold handles.
     /// </summary>
-    private static bool _wanted, _page, _recognizing;
+    private static bool _wanted, _agentOnScreen, _recognizing;
     private static int _holds;
     // One recognizer, one mode at a time: wake alternates with the voice-note dictation
     // console, and the modes' async recognition must not race each other.
@@ -75,9 +75,9 @@ public static class WakeWord
 
     public static bool AgentOnScreen
     {
-        get => _page;
+        get => _agentOnScreen;
         // Repeated values are ignored, so Apply runs only on a real change.
-        set { if (_page == value) return; _page = value; Apply(); }
+        set { if (_agentOnScreen == value) return; _agentOnScreen = value; Apply(); }
     }
 
     private static Dispatcher Ui => Application.Current.Dispatcher;
@@ -187,18 +187,18 @@ public static class WakeWord
 
     private static void Apply()
     {
-        // want is true when something blocks listening: an agent on screen or at least one open
+        // blocked is true when something blocks listening: an agent on screen or at least one open
         // hold.
-        var want = _page || _holds > 0;
+        var blocked = _agentOnScreen || _holds > 0;
         // StopListening does nothing during dictation, so holds and toggles never cancel a running
         // note.
-        if (_wanted && !want) StartListening(); else StopListening();
+        if (_wanted && !blocked) StartListening(); else StopListening();
         if (_mode != Mode.Wake) return;   // dictation owns the status line while it runs
         // For example, wanted with no agent and no hold gives Listening, and wanted with an open
         // hold gives Paused.
         Set(!_wanted ? Status.Off :
             Current is Status.NoRecognizer or Status.NoMicrophone ? Current :
-            want ? Status.Paused : Status.Listening);
+            blocked ? Status.Paused : Status.Listening);
     }
 
     private static void Set(Status s)

@@ -19,7 +19,7 @@ public sealed class AgentStore
     public static AgentStore Shared { get; } = new();
     public const string DefaultRendezvous = "https://rendezvous.example";
 
-    private static readonly string File_ = System.IO.Path.Combine(AppPaths.Dir, "agents.json");
+    private static readonly string FilePath = System.IO.Path.Combine(AppPaths.Dir, "agents.json");
 
     public List<SavedAgent> Agents { get; private set; } = new();
     public string DeviceId { get; private set; } = "";
@@ -38,13 +38,13 @@ public sealed class AgentStore
     {
         // Only non-JSON errors are retried, 40 ms apart, up to five reads; a JSON error ends the
         // loop at once by clearing seen after the file is moved to .bad.
-        bool seen = File.Exists(File_);
+        bool seen = File.Exists(FilePath);
         bool read = false;
         for (int i = 0; seen && !read && i < 5; i++)
         {
             try
             {
-                var j = System.Text.Json.JsonSerializer.Deserialize<Persisted>(System.IO.File.ReadAllText(File_));
+                var j = System.Text.Json.JsonSerializer.Deserialize<Persisted>(System.IO.File.ReadAllText(FilePath));
                 if (j != null)
                 {
                     Agents = j.Agents ?? new List<SavedAgent>();
@@ -57,7 +57,7 @@ public sealed class AgentStore
             {
                 // A truncated file would otherwise look exactly like a first run, and the next Save would write over it.
                 Log.Info("agents.json is damaged, set aside: " + e.Message);
-                try { File.Move(File_, File_ + ".bad", true); } catch { }
+                try { File.Move(FilePath, FilePath + ".bad", true); } catch { }
                 seen = false;
             }
             catch (Exception e)
@@ -95,7 +95,7 @@ public sealed class AgentStore
             else
             {
                 var j = new Persisted { Agents = Agents, DeviceId = DeviceId, DefaultAgentId = DefaultAgentId };
-                AtomicFile.WriteAllText(File_, System.Text.Json.JsonSerializer.Serialize(j, new JsonSerializerOptions { WriteIndented = true }));
+                AtomicFile.WriteAllText(FilePath, System.Text.Json.JsonSerializer.Serialize(j, new JsonSerializerOptions { WriteIndented = true }));
             }
         }
         catch (Exception e)
